@@ -229,16 +229,17 @@ Public Class AcScriptObjects_ISHIFC2D
                     ' gets its own definition. If a block of that name already exists, it is
                     ' reused unchanged instead of redefined.
                     Dim blk3dRecName As String = IFCElement.Friendlyname.Replace(",", "").Replace(" ", "") & IFCElement.IFCID
+                    ' The insertion point is the first vertex of the first polygon, shifted by
+                    ' the storey offset, also for a block that exists already. A new block holds
+                    ' the outlines relative to it. This needs at least one segment in Polygons(0).
+                    benoid = New Point3d(CDbl(IFCElement.Polygons(0).Segments(0).StartPoint.X + IFCElement.StoreyXOffset), CDbl(IFCElement.Polygons(0).Segments(0).StartPoint.Y + IFCElement.StoreyYOffset), 0)
+                    Dim dMatrixPLO As Matrix3d = Matrix3d.Displacement(New Vector3d(benoid.X * -1, benoid.Y * -1, 0))
                     If Not blktb.Has(blk3dRecName) Then
 
                         Dim blktblrec As BlockTableRecord = New BlockTableRecord()
                         blktblrec.Name = blk3dRecName
                         blktb.Add(blktblrec)
                         ta.AddNewlyCreatedDBObject(blktblrec, True)
-                        ' The insertion point is the first vertex of the first polygon, shifted by
-                        ' the storey offset. This needs at least one segment in Polygons(0).
-                        benoid = New Point3d(CDbl(IFCElement.Polygons(0).Segments(0).StartPoint.X + IFCElement.StoreyXOffset), CDbl(IFCElement.Polygons(0).Segments(0).StartPoint.Y + IFCElement.StoreyYOffset), 0)
-                        Dim dMatrixPLO As Matrix3d = Matrix3d.Displacement(New Vector3d(benoid.X * -1, benoid.Y * -1, 0))
 
                         For Each poly In IFCElement.Polygons
                             Dim Pline As New Polyline()
@@ -251,6 +252,7 @@ Public Class AcScriptObjects_ISHIFC2D
                             blktblrec.AppendEntity(Pline)
                             ta.AddNewlyCreatedDBObject(Pline, True)
                             Pline.TransformBy(dMatrixSMO)
+                            Pline.TransformBy(dMatrixPLO)
                         Next
                     End If
 
