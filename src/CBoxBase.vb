@@ -1,10 +1,7 @@
 Imports System.Globalization
 Imports System.Reflection
 
-''' <summary>
-''' The base of every CBox function: what the host lists and runs, the user's language and the
-''' licence check.
-''' </summary>
+' The base of every CBox function.
 <Serializable>
 Public MustInherit Class CBoxBase
     Public MustOverride Function executeFunction(AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
@@ -21,21 +18,21 @@ Public MustInherit Class CBoxBase
     Public MustOverride ReadOnly Property TORTERIORegAppID As String
     Public MustOverride Function initAssembly(Path As String) As Boolean
 
-    ''' <summary>The user's UI language as its two-letter code, e.g. "de".</summary>
+    ' The UI language, e.g. "de".
     Public ReadOnly Property LanguageCodeShort As String
         Get
             Return CultureInfo.CurrentUICulture.TwoLetterISOLanguageName
         End Get
     End Property
 
-    ''' <summary>The user's UI language as its LCID, e.g. 1031 for German (Germany).</summary>
+    ' The UI language as its LCID.
     Public ReadOnly Property LanguageCodeAsInt As Integer
         Get
             Return CultureInfo.CurrentUICulture.LCID
         End Get
     End Property
 
-    ''' <summary>The licence check: True only when TORTERIO's licence server activates this module.</summary>
+    ' The licence check: asks TORTERIO's licence server.
     Public Function IsActivated(assembly As Assembly) As Boolean
         Return TORTERIO.Licensing.LicenceServer.IsActivated(TORTERIORegAppName, TORTERIORegAppID, assembly.GetName.Name)
     End Function

@@ -6,23 +6,18 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.TORTERIOAcadConn
 Imports TORTERIO.TORTERIOTools
 
-''' <summary>The CAD helpers of the CBox functions.</summary>
+' The CAD helpers of the CBox functions.
 Public Class CBoxToolsCAD
 
-    ''' <summary>The layer's id. With create the layer is made when the drawing lacks it; without,
-    ''' a missing layer gives ObjectId.Null.</summary>
+    ' The layer's id; a missing layer is made with create, else gives ObjectId.Null.
     Public Shared Function createLayer(ta As Transaction, db As Database, name As String, create As Boolean) As ObjectId
         If create Then Return TORTERIOAcTools.createLayer(ta, db, name, 7, -1, 0, "", True, True, 0)
         Dim layers = CType(ta.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
         Return If(layers.Has(name), layers(name), ObjectId.Null)
     End Function
 
-    ''' <summary>
-    ''' Appends to owner a reference of the named block definition (for a DWG file's path, the block
-    ''' named after the file) on the given layer. withAttributes gives the reference an attribute
-    ''' for each attribute definition of the block. A missing block gives ObjectId.Null, with a
-    ''' message on the command line when messageIfMissing.
-    ''' </summary>
+    ' A reference of the named block (for a DWG path, the file's name) appended to owner, with the
+    ' block's attribute definitions as attributes when withAttributes; ObjectId.Null if it is missing.
     Public Shared Function insertBlockRef(blockName As String, owner As BlockTableRecord, position As Point3d, rotation As Double, scale As Scale3d, layerId As ObjectId, withAttributes As Boolean, messageIfMissing As Boolean, db As Database, ta As Transaction, Optional msgType As TORTERIOMessaging.MsgTypes = TORTERIOMessaging.MsgTypes.Undefined) As ObjectId
         If blockName.ToLower.EndsWith(".dwg") Then blockName = IO.Path.GetFileNameWithoutExtension(blockName.Replace("\", "/"))
         Dim blocks = CType(ta.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
@@ -46,14 +41,14 @@ Public Class CBoxToolsCAD
     End Function
 
     Public Class CBoxConstants
-        ''' <summary>The name of the group of miscellaneous CAD functions, German for a German LCID.</summary>
+        ' German for a German LCID, else English.
         Public Shared Function CBoxGroupName_CADDIV(language As Integer) As String
             Return If((language And &H3FF) = 7, "CAD Diverses", "CAD miscellaneous")
         End Function
     End Class
 
     Public Class CBoxTypeConverters
-        ''' <summary>The property grid's editor for a DWG file's path: a dialog to open one.</summary>
+        ' The property grid's editor for a DWG file's path.
         Public Class FileSelectTypeEditor_DWG_OPEN
             Inherits UITypeEditor
 

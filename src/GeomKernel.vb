@@ -12,14 +12,13 @@ Namespace Global.TORTERIO.GeomKernel
         Inherits List(Of TORTERIOPoint)
     End Class
 
-    ''' <summary>A polygon's side from StartPoint to the next side's start: straight for Bulge 0,
-    ''' else an arc whose bulge is the tangent of a quarter of its angle.</summary>
+    ' A side up to the next side's StartPoint: straight for Bulge 0, else an arc.
     Public Class TORTERIOSegment
         Public StartPoint As TORTERIOPoint
         Public Bulge As Double
     End Class
 
-    ''' <summary>A ring of sides, built from a closed point list (its last point repeats the first).</summary>
+    ' A ring, built from a closed point list (its last point repeats the first).
     Public Class TORTERIOPolygon
         Public ReadOnly Segments As New List(Of TORTERIOSegment)
 
@@ -35,7 +34,7 @@ Namespace Global.TORTERIO.GeomKernel
             End Get
         End Property
 
-        ''' <summary>The straight ring's area, positive whichever way it runs.</summary>
+        ' The straight ring's area, positive either way round.
         Public ReadOnly Property area As Double
             Get
                 Dim sum As Double = 0.0
@@ -49,21 +48,17 @@ Namespace Global.TORTERIO.GeomKernel
     End Class
 
     Public Class TORTERIOMath
-        ''' <summary>How near the searches here come to their answer, in drawing units.</summary>
         Public Shared Tolerance As Double = 0.01
 
-        ''' <summary>
-        ''' The annotation point for a room stamp: the point inside polygon and outside the holes that
-        ''' lies farthest from their edges, to within Tolerance (a pole of inaccessibility search over
-        ''' ever finer square cells). Nothing for a ring without area.
-        ''' </summary>
+        ' The point inside polygon and outside holes farthest from their edges, to within Tolerance
+        ' (a pole of inaccessibility search over ever finer cells); Nothing for a ring without area.
         Public Shared Function GetPolygonAnnpoint(polygon As TORTERIOPolygon, holes As List(Of TORTERIOPolygon)) As TORTERIOPoint
             If polygon.area = 0 Then Return Nothing
             Dim rings As New List(Of TORTERIOPolygon) From {polygon}
             If holes IsNot Nothing Then rings.AddRange(holes)
             Dim xs = polygon.Segments.Select(Function(s) s.StartPoint.x), ys = polygon.Segments.Select(Function(s) s.StartPoint.y)
             Dim size = Math.Min(xs.Max - xs.Min, ys.Max - ys.Min)
-            ' A cell is {x, y, half its size, the distance of its centre, the most that any point in it can reach}.
+            ' A cell: {x, y, half its size, its centre's distance, the most any point in it can reach}.
             Dim cells As New List(Of Double()), best As Double() = Nothing
             Dim addCell = Sub(x As Double, y As Double, h As Double)
                               Dim d = EdgeDistance(x, y, rings)
@@ -89,8 +84,7 @@ Namespace Global.TORTERIO.GeomKernel
             Loop
         End Function
 
-        ''' <summary>The distance from (x, y) to the nearest edge of the rings, negative outside the
-        ''' area they enclose (crossings counted even-odd, so a hole is outside).</summary>
+        ' The distance to the rings' nearest edge, negative outside them (even-odd, so holes are outside).
         Private Shared Function EdgeDistance(x As Double, y As Double, rings As List(Of TORTERIOPolygon)) As Double
             Dim inside = False, distance = Double.MaxValue
             For Each ring In rings

@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports TORTERIO.GeomKernel
 
 Namespace Global.TORTERIO.TORTERIOTools
@@ -11,7 +12,7 @@ Namespace Global.TORTERIO.TORTERIOTools
         End Enum
     End Class
 
-    ''' <summary>One element of an IFC file in plan, its polygons relative to its storey's origin.</summary>
+    ' An element in plan, its polygons relative to its storey's origin.
     Public Class TorterioIfcElement
         Public ElementType As IFCHelper.ElementType
         Public IFCID, IFCTypename, Friendlyname As String
@@ -20,100 +21,65 @@ Namespace Global.TORTERIO.TORTERIOTools
         Public ReadOnly Properties As New Dictionary(Of String, String)
     End Class
 
-    ''' <summary>Reads an IFC file (ISO 10303-21 text) as 2D outlines and properties.</summary>
+    ' Reads an IFC file (ISO 10303-21 text) as 2D outlines and properties.
     Public Class ReadIFC
-        ''' <summary>An instance or a typed value: its type as written and its attributes, each a String
-        ''' (string or enumeration), Double, Integer (a reference), List(Of Object), Instance or Nothing ($, *).</summary>
+        ' An instance or typed value; an attribute is a String (also an enumeration), Double, Integer
+        ' (a reference), List(Of Object), Instance or Nothing ($, *).
         Private Class Instance
             Public Type As String
             Public Args As List(Of Object)
         End Class
 
-        Private ReadOnly Src As String
-        Private Pos As Integer
+        Private ReadOnly Tokens As List(Of String)
+        Private Pos As Integer = 2
         Private ReadOnly Instances As New Dictionary(Of Integer, Instance)
 
-        ''' <summary>
-        ''' The elements of the file, grouped by type: every instance whose Representation is an
-        ''' IFCPRODUCTDEFINITIONSHAPE, with the plan outlines of its 'Body' and the single values of its
-        ''' property sets but for unwantedProperties (Nothing keeps all). Nothing for a file that is
-        ''' not ISO 10303-21 text.
-        ''' </summary>
+        ' The products, grouped by type; Nothing for a file that is not ISO 10303-21 text.
         Public Shared Function ReadIFC2D(fileName As String, unwantedProperties As IEnumerable(Of String)) As Dictionary(Of IFCHelper.ElementType, List(Of TorterioIfcElement))
             Dim text = IO.File.ReadAllText(fileName)
             If Not text.TrimStart.StartsWith("ISO-10303-21;") Then Return Nothing
             Return New ReadIFC(text).Elements(If(unwantedProperties, {}))
         End Function
 
+        ' Reads the DATA section, #id=TYPE(...);, from its tokens: strings, comments (left out), words
+        ' (references, enumerations, numbers, names) and punctuation.
         Private Sub New(text As String)
-            Src = text
-            Pos = text.IndexOf("DATA;") + 5
-            Do
-                Skip()
-                If Src(Pos) <> "#"c Then Exit Sub
+            Tokens = (From m In Regex.Matches(text.Substring(text.IndexOf("DATA;")), "'(?:[^']|'')*'|/\*[\s\S]*?\*/|[#\w.+-]+|[(),=;$*]").Cast(Of Match)
+                      Where Not m.Value.StartsWith("/*") Select m.Value).ToList
+            Do While Tokens(Pos) <> "ENDSEC"
                 Dim id = CInt(Value())
-                Skip()
                 Pos += 1
-                Instances(id) = CType(Value(), Instance)
-                Skip()
+                Instances(id) = Value()
                 Pos += 1
-            Loop
-        End Sub
-
-        Private Sub Skip()
-            Do
-                If Char.IsWhiteSpace(Src(Pos)) Then
-                    Pos += 1
-                ElseIf String.CompareOrdinal(Src, Pos, "/*", 0, 2) = 0 Then
-                    Pos = Src.IndexOf("*/", Pos) + 2
-                Else
-                    Exit Sub
-                End If
             Loop
         End Sub
 
         Private Function Value() As Object
-            Skip()
-            Dim start = Pos
-            Select Case Src(Pos)
+            Dim token = Tokens(Pos)
+            Pos += 1
+            Select Case token(0)
                 Case "'"c
-                    Dim s As New Text.StringBuilder
-                    Do
-                        Pos += 1
-                        If Src(Pos) = "'"c Then
-                            Pos += 1
-                            If Src(Pos) <> "'"c Then Return s.ToString
-                        End If
-                        s.Append(Src(Pos))
-                    Loop
+                    Return token.Substring(1, token.Length - 2).Replace("''", "'")
+                Case "$"c, "*"c
+                    Return Nothing
+                Case "#"c
+                    Return CInt(token.Substring(1))
+                Case "."c
+                    Return token.Trim("."c)
                 Case "("c
                     Dim list As New List(Of Object)
-                    Pos += 1
-                    Skip()
-                    If Src(Pos) = ")"c Then Pos += 1 : Return list
-                    Do
-                        list.Add(Value())
-                        Skip()
-                        Pos += 1
-                        If Src(Pos - 1) = ")"c Then Return list
+                    Do Until Tokens(Pos) = ")"
+                        If Tokens(Pos) = "," Then Pos += 1 Else list.Add(Value())
                     Loop
-                Case "$"c, "*"c
                     Pos += 1
-                    Return Nothing
+                    Return list
             End Select
-            ' A reference, an enumeration, a number or a typed value's name: a run of word characters.
-            Do
-                Pos += 1
-            Loop While Char.IsLetterOrDigit(Src(Pos)) OrElse "_.+-".Contains(Src(Pos))
-            Dim word = Src.Substring(start, Pos - start)
-            If word(0) = "#"c Then Return CInt(word.Substring(1))
-            If word(0) = "."c Then Return word.Trim("."c)
-            If Char.IsLetter(word(0)) Then Return New Instance With {.Type = word, .Args = CType(Value(), List(Of Object))}
-            Return Double.Parse(word, CultureInfo.InvariantCulture)
+            If Char.IsLetter(token(0)) Then Return New Instance With {.Type = token, .Args = Value()}
+            Return Double.Parse(token, CultureInfo.InvariantCulture)
         End Function
 
         Private Function Inst(ref As Object) As Instance
-            Return If(ref Is Nothing, Nothing, Instances(CInt(ref)))
+            Return If(ref Is Nothing, Nothing, Instances(ref))
         End Function
 
         Private Function Elements(unwanted As IEnumerable(Of String)) As Dictionary(Of IFCHelper.ElementType, List(Of TorterioIfcElement))
@@ -130,16 +96,9 @@ Namespace Global.TORTERIO.TORTERIOTools
                 Dim e = pair.Value
                 If e.Args.Count < 7 OrElse Not TypeOf e.Args(6) Is Integer OrElse Inst(e.Args(6)).Type <> "IFCPRODUCTDEFINITIONSHAPE" Then Continue For
                 Dim element As New TorterioIfcElement With {.IFCID = e.Args(0), .IFCTypename = e.Type, .Friendlyname = If(e.Args(2), "")}
-                Select Case e.Type
-                    Case "IFCDOOR", "IFCDOORSTANDARDCASE"
-                        element.ElementType = IFCHelper.ElementType.Door
-                    Case "IFCWINDOW", "IFCWINDOWSTANDARDCASE"
-                        element.ElementType = IFCHelper.ElementType.Window
-                    Case "IFCSPACE"
-                        element.ElementType = IFCHelper.ElementType.Space
-                    Case Else
-                        element.ElementType = IFCHelper.ElementType.Other
-                End Select
+                ' Only IFCDOOR(STANDARDCASE) and IFCWINDOW(STANDARDCASE) are products named so.
+                element.ElementType = If(e.Type.StartsWith("IFCDOOR"), IFCHelper.ElementType.Door, If(e.Type.StartsWith("IFCWINDOW"), IFCHelper.ElementType.Window,
+                    If(e.Type = "IFCSPACE", IFCHelper.ElementType.Space, IFCHelper.ElementType.Other)))
                 For Each storey In storeyOf(pair.Key).Take(1)
                     Dim origin = Placement(storey.Args(5))
                     element.StoreyXOffset = origin(0)
@@ -148,17 +107,18 @@ Namespace Global.TORTERIO.TORTERIOTools
                 Dim place = Placement(e.Args(5))
                 place(0) -= element.StoreyXOffset
                 place(1) -= element.StoreyYOffset
-                For Each rep In CType(Inst(e.Args(6)).Args(2), List(Of Object)).Select(AddressOf Inst).Where(Function(r) CStr(r.Args(1)) = "Body")
-                    For Each item In CType(rep.Args(3), List(Of Object))
+                For Each rep In Inst(e.Args(6)).Args(2)
+                    If Inst(rep).Args(1) <> "Body" Then Continue For
+                    For Each item In Inst(rep).Args(3)
                         AddItem(Inst(item), place, element.Polygons)
                     Next
                 Next
                 For Each pset In setsOf(pair.Key).Where(Function(s) s.Type = "IFCPROPERTYSET")
                     For Each prop In CType(pset.Args(4), List(Of Object)).Select(AddressOf Inst)
-                        If prop.Type <> "IFCPROPERTYSINGLEVALUE" OrElse unwanted.Contains(CStr(prop.Args(0))) Then Continue For
+                        If prop.Type <> "IFCPROPERTYSINGLEVALUE" OrElse unwanted.Contains(prop.Args(0)) Then Continue For
                         Dim nominal = prop.Args(2)
                         If TypeOf nominal Is Instance Then nominal = CType(nominal, Instance).Args(0)
-                        element.Properties(CStr(prop.Args(0))) = Convert.ToString(nominal, CultureInfo.InvariantCulture)
+                        element.Properties(prop.Args(0)) = Convert.ToString(nominal, CultureInfo.InvariantCulture)
                     Next
                 Next
                 If Not result.ContainsKey(element.ElementType) Then result(element.ElementType) = New List(Of TorterioIfcElement)
@@ -167,7 +127,7 @@ Namespace Global.TORTERIO.TORTERIOTools
             Return result
         End Function
 
-        ''' <summary>Adds the plan outlines of one 'Body' item, placed by t.</summary>
+        ' Adds the plan outlines of a 'Body' item, placed by t.
         Private Sub AddItem(item As Instance, t As Double(), polygons As List(Of TORTERIOPolygon))
             Select Case item.Type
                 Case "IFCEXTRUDEDAREASOLID"
@@ -175,7 +135,7 @@ Namespace Global.TORTERIO.TORTERIOTools
                     t = Compose(t, Axis(item.Args(1)))
                     Select Case profile.Type
                         Case "IFCRECTANGLEPROFILEDEF"
-                            Dim x = CDbl(profile.Args(3)) / 2, y = CDbl(profile.Args(4)) / 2
+                            Dim x = profile.Args(3) / 2, y = profile.Args(4) / 2
                             polygons.Add(Ring(Compose(t, Axis(profile.Args(2))), {-x, -y, x, -y, x, y, -x, y}))
                         Case "IFCCIRCLEPROFILEDEF"
                             Dim r = CDbl(profile.Args(3))
@@ -184,7 +144,7 @@ Namespace Global.TORTERIO.TORTERIOTools
                             polygons.Add(circle)
                         Case "IFCARBITRARYCLOSEDPROFILEDEF", "IFCARBITRARYPROFILEDEFWITHVOIDS"
                             Dim curves As New List(Of Object) From {profile.Args(2)}
-                            If profile.Args.Count > 3 Then curves.AddRange(CType(profile.Args(3), List(Of Object)))
+                            If profile.Args.Count > 3 Then curves.AddRange(profile.Args(3))
                             For Each curve In curves
                                 polygons.Add(Ring(t, CType(Inst(curve).Args(0), List(Of Object)).SelectMany(Function(p) Coordinates(p).Take(2)).ToArray))
                             Next
@@ -192,7 +152,7 @@ Namespace Global.TORTERIO.TORTERIOTools
                 Case "IFCMAPPEDITEM"
                     Dim map = Inst(item.Args(0))
                     t = Compose(Compose(t, Axis(item.Args(1))), Axis(map.Args(0)))
-                    For Each mapped In CType(Inst(map.Args(1)).Args(3), List(Of Object))
+                    For Each mapped In Inst(map.Args(1)).Args(3)
                         AddItem(Inst(mapped), t, polygons)
                     Next
                 Case "IFCBOOLEANCLIPPINGRESULT", "IFCBOOLEANRESULT"
@@ -200,15 +160,15 @@ Namespace Global.TORTERIO.TORTERIOTools
             End Select
         End Sub
 
-        ' A plan transform is {x, y, cos, sin}: a turn by the angle, then a shift to (x, y).
+        ' A plan transform is {x, y, cos, sin}: a turn, then a shift to (x, y).
 
-        ''' <summary>An IFCLOCALPLACEMENT with the placements it is relative to.</summary>
+        ' An IFCLOCALPLACEMENT after the placements it is relative to.
         Private Function Placement(ref As Object) As Double()
             Dim p = Inst(ref)
             Return If(p Is Nothing, Axis(Nothing), Compose(Placement(p.Args(0)), Axis(p.Args(1))))
         End Function
 
-        ''' <summary>An axis placement's or a transformation operator's origin and the turn of its x axis.</summary>
+        ' An axis placement's or transformation operator's origin and x axis, taken as turned in plan.
         Private Function Axis(ref As Object) As Double()
             Dim a = Inst(ref)
             If a Is Nothing Then Return {0.0, 0.0, 1.0, 0.0}
@@ -224,7 +184,7 @@ Namespace Global.TORTERIO.TORTERIOTools
             Return If(c Is Nothing, Nothing, CType(c.Args(0), List(Of Object)).Select(Function(v) CDbl(v)).ToArray)
         End Function
 
-        ''' <summary>inner's transform followed by outer's.</summary>
+        ' inner's transform, then outer's.
         Private Shared Function Compose(outer As Double(), inner As Double()) As Double()
             Dim p = Apply(outer, inner(0), inner(1))
             Return {p.x, p.y, outer(2) * inner(2) - outer(3) * inner(3), outer(3) * inner(2) + outer(2) * inner(3)}
@@ -234,8 +194,7 @@ Namespace Global.TORTERIO.TORTERIOTools
             Return New TORTERIOPoint(t(0) + x * t(2) - y * t(3), t(1) + x * t(3) + y * t(2))
         End Function
 
-        ''' <summary>The closed ring through the points {x1, y1, x2, y2, ...} placed by t; a last point
-        ''' that repeats the first closes it.</summary>
+        ' The ring through {x1, y1, x2, y2, ...} placed by t, closed unless its last point is its first.
         Private Shared Function Ring(t As Double(), xy As Double()) As TORTERIOPolygon
             Dim points As New TORTERIOPointList
             For i = 0 To xy.Length - 2 Step 2

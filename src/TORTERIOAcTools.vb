@@ -3,7 +3,6 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.TORTERIOTools
 
 Namespace Global.TORTERIO.TORTERIOAcadConn
-    ''' <summary>The TORTERIO tools' helpers for AutoCAD drawings.</summary>
     Public Class TORTERIOAcTools
 
         Public Shared Function getModelSpace(ta As Transaction, db As Database, mode As OpenMode) As BlockTableRecord
@@ -11,7 +10,7 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return CType(ta.GetObject(blocks(BlockTableRecord.ModelSpace), mode), BlockTableRecord)
         End Function
 
-        ''' <summary>The layer's id; a layer the drawing lacks is made with these properties.</summary>
+        ' The layer's id; a missing layer is made with these properties.
         Public Shared Function createLayer(ta As Transaction, db As Database, name As String, colorIndex As Short, lineWeight As Integer, transparency As Integer, linetype As String, isPlottable As Boolean, isOn As Boolean, isLocked As Boolean) As ObjectId
             Dim layers = CType(ta.GetObject(db.LayerTableId, OpenMode.ForWrite), LayerTable)
             If layers.Has(name) Then Return layers(name)
@@ -22,7 +21,6 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return id
         End Function
 
-        ''' <summary>CBoxToolsCAD.insertBlockRef into owner's drawing, with a message of msgType for a missing block.</summary>
         Public Shared Function BlockRefInsert(ta As Transaction, owner As BlockTableRecord, blockName As String, position As Point3d, layerId As ObjectId, scale As Scale3d, rotation As Double, withAttributes As Boolean, msgType As TORTERIOMessaging.MsgTypes) As ObjectId
             Return TORTERIO.CBox.CBoxToolsCAD.insertBlockRef(blockName, owner, position, rotation, scale, layerId, withAttributes, True, owner.Database, ta, msgType)
         End Function

@@ -1,8 +1,5 @@
-' Stand-in for AutoCAD, the host that loads the plug-in: a drawing kept in memory with only the
-' types and members that the plug-in and its tests call. `acad <plug-in dll> <command>` loads the
-' plug-in into a new empty drawing and runs the method marked CommandMethod(<command>).
-Imports System.Collections.Generic
-Imports System.Linq
+' Stand-in for AutoCAD: a drawing in memory with what the plug-in and its tests call.
+' `acad <plug-in dll> <command>` runs the plug-in's CommandMethod(<command>) in a new drawing.
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
@@ -69,41 +66,23 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Structure ObjectId
         Friend Obj As DBObject
         Public Shared ReadOnly Null As ObjectId
-        Public ReadOnly Property IsNull As Boolean
-            Get
-                Return Obj Is Nothing
-            End Get
-        End Property
     End Structure
 
     Public Class DBObject
         Public Database As Database
-        Public ReadOnly Property ObjectId As ObjectId
-            Get
-                Return New ObjectId With {.Obj = Me}
-            End Get
-        End Property
+        Public ReadOnly ObjectId As New ObjectId With {.Obj = Me}
     End Class
 
     Public Class Database
         Public ReadOnly TransactionManager As New TransactionManager
-        Private ReadOnly Blocks As New BlockTable, Layers As New LayerTable
+        Public ReadOnly BlockTableId, LayerTableId As ObjectId
         Public Sub New()
-            Blocks.Database = Me
-            Layers.Database = Me
-            Blocks.Add(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace})
-            Layers.Add(New LayerTableRecord With {.Name = "0"})
+            Dim blocks As New BlockTable With {.Database = Me}, layers As New LayerTable With {.Database = Me}
+            blocks.Add(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace})
+            layers.Add(New LayerTableRecord With {.Name = "0"})
+            BlockTableId = blocks.ObjectId
+            LayerTableId = layers.ObjectId
         End Sub
-        Public ReadOnly Property BlockTableId As ObjectId
-            Get
-                Return Blocks.ObjectId
-            End Get
-        End Property
-        Public ReadOnly Property LayerTableId As ObjectId
-            Get
-                Return Layers.ObjectId
-            End Get
-        End Property
     End Class
 
     Public Class TransactionManager
@@ -112,7 +91,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
-    ''' <summary>Changes go straight into the drawing: Commit and Dispose have nothing to do.</summary>
+    ' Changes go straight into the drawing.
     Public Class Transaction
         Implements IDisposable
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
@@ -187,22 +166,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class Polyline
         Inherits Entity
-        Private ReadOnly Vertices As New List(Of Point2d), Bulges As New List(Of Double)
+        Public ReadOnly Vertices As New List(Of Point2d), Bulges As New List(Of Double)
         Public Closed As Boolean
         Public Sub AddVertexAt(index As Integer, point As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             Vertices.Insert(index, point)
             Bulges.Insert(index, bulge)
         End Sub
-        Public ReadOnly Property NumberOfVertices As Integer
-            Get
-                Return Vertices.Count
-            End Get
-        End Property
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return Vertices(index)
-        End Function
-        ''' <summary>The closed ring's area: the straight ring's plus, for each bulged side, the
-        ''' circular segment between its chord and its arc.</summary>
+        ' The straight ring's area plus, for each bulged side, the segment between chord and arc.
         Public ReadOnly Property Area As Double
             Get
                 Dim sum As Double = 0.0, arcs As Double = 0.0
@@ -244,10 +214,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class AttributeCollection
         Inherits List(Of ObjectId)
-        Public Function AppendAttribute(attribute As AttributeReference) As ObjectId
+        Public Sub AppendAttribute(attribute As AttributeReference)
             Add(attribute.ObjectId)
-            Return attribute.ObjectId
-        End Function
+        End Sub
     End Class
 
     Public Class BlockReference
@@ -314,7 +283,7 @@ Namespace Autodesk.AutoCAD.Geometry
         End Sub
     End Structure
 
-    ''' <summary>Only displacements: the one kind of matrix the plug-in makes.</summary>
+    ' Only displacements: the one kind of matrix the plug-in makes.
     Public Structure Matrix3d
         Friend Move As Vector3d
         Public Shared Function Displacement(vector As Vector3d) As Matrix3d

@@ -1,12 +1,12 @@
+Imports System.Configuration
+
 Namespace My
-    ''' <summary>The user's settings of this plug-in.</summary>
     Partial Friend NotInheritable Class MySettings
-        Inherits Global.System.Configuration.ApplicationSettingsBase
+        Inherits ApplicationSettingsBase
 
         Public Shared ReadOnly Property [Default] As MySettings = CType(Synchronized(New MySettings), MySettings)
 
-        ''' <summary>The IFC file that ISHIFC2D imported last.</summary>
-        <Global.System.Configuration.UserScopedSetting, Global.System.Configuration.DefaultSettingValue("")>
+        <UserScopedSetting, DefaultSettingValue("")>
         Public Property IFCFile2DSelectedPreviously As String
             Get
                 Return CType(Me("IFCFile2DSelectedPreviously"), String)
