@@ -228,7 +228,7 @@ Public Class AcScriptObjects_ISHIFC2D
                     ' The block name joins the cleaned Friendlyname and the IFCID, so each element
                     ' gets its own definition. If a block of that name already exists, it is
                     ' reused unchanged instead of redefined.
-                    Dim blk3dRecName As String = IFCElement.Friendlyname.Replace(",", "").Replace(" ", "") & IFCElement.IFCID
+                    Dim blk3dRecName As String = IFCElement.Friendlyname.Replace(",", "").Replace(" ", "").Replace(":", "_").Replace("=", "_") & IFCElement.IFCID
                     ' The insertion point is the first vertex of the first polygon, shifted by
                     ' the storey offset, also for a block that exists already. A new block holds
                     ' the outlines relative to it. This needs at least one segment in Polygons(0).
@@ -276,6 +276,7 @@ Public Class AcScriptObjects_ISHIFC2D
                 Else
                     Dim mainPolyDone As Boolean = False
                     For Each poly In IFCElement.Polygons
+                        If poly.SegmentsCount = 0 Then Continue For
                         Dim isMainPoly As Boolean = False
                         Dim Pline As New Polyline()
                         Dim pts As New TORTERIOPointList

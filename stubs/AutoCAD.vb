@@ -117,6 +117,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Records.ContainsKey(name)
         End Function
         Public Function Add(record As SymbolTableRecord) As ObjectId
+            If record.Name.IndexOfAny("<>/\"":;?|,=`".ToCharArray) >= 0 Then Throw New ArgumentException("Invalid symbol name: " & record.Name)
             record.Database = Database
             Records.Add(record.Name, record)
             Return record.ObjectId
@@ -166,25 +167,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class Polyline
         Inherits Entity
-        Public ReadOnly Vertices As New List(Of Point2d), Bulges As New List(Of Double)
+        Public ReadOnly Vertices As New List(Of Point2d)
         Public Closed As Boolean
         Public Sub AddVertexAt(index As Integer, point As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             Vertices.Insert(index, point)
-            Bulges.Insert(index, bulge)
         End Sub
-        ' The straight ring's area plus, for each bulged side, the segment between chord and arc.
+        ' The straight ring's area.
         Public ReadOnly Property Area As Double
             Get
-                Dim sum As Double = 0.0, arcs As Double = 0.0
+                Dim sum As Double = 0.0
                 For i = 0 To Vertices.Count - 1
                     Dim p = Vertices(i), q = Vertices((i + 1) Mod Vertices.Count)
                     sum += p.X * q.Y - q.X * p.Y
-                    If Bulges(i) <> 0 Then
-                        Dim angle = 4 * Math.Atan(Bulges(i)), chord2 = (q.X - p.X) ^ 2 + (q.Y - p.Y) ^ 2
-                        arcs += chord2 / (8 * Math.Sin(angle / 2) ^ 2) * (angle - Math.Sin(angle))
-                    End If
                 Next
-                Return Math.Abs(sum / 2 + arcs)
+                Return Math.Abs(sum / 2)
             End Get
         End Property
         Public Overrides Sub TransformBy(m As Matrix3d)

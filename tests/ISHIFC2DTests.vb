@@ -85,14 +85,14 @@ Public Class ISHIFC2DTests
                       "ARRARAID-X-------0-- 125,52 126,52 126,53 125,53",
                       "AROTOEFF-G-------0-- 130,55 131,55 131,56 130,56",
                       "AR_OT_TEXT-LINKS AROTEINF-B-------0-- 130.5,55.5 NR=/0 FireRating=EI30" & att,
-                      "Wand1wall IFCWALL 100,80 IsExternal=T" & att}, Import(Model, doc).Select(Function(e) Show(e)))
+                      "Wand_1wall IFCWALL 100,80 IsExternal=T" & att}, Import(Model, doc).Select(Function(e) Show(e)))
         Dim layers = CType(Ta.GetObject(doc.Database.LayerTableId, OpenMode.ForRead), LayerTable)
         Assert.True(CType(Ta.GetObject(layers(att.Substring(1)), OpenMode.ForRead), LayerTableRecord).IsFrozen)
         ' A second import reuses the wall's block and places it where the file has the wall, as the first did.
         Dim blocks = CType(Ta.GetObject(doc.Database.BlockTableId, OpenMode.ForRead), BlockTable)
-        Dim wall = CType(Ta.GetObject(blocks("Wand1wall"), OpenMode.ForRead), BlockTableRecord).Entities.Single
-        Assert.Equal({"Wand1 100,80 100,84 99.8,84 99.8,80", "Wand1 100,80 100,84 99.8,84 99.8,80"},
-                     Import(Model, doc).OfType(Of BlockReference).Where(Function(r) r.Name = "Wand1wall").Select(Function(r) Show(wall, r.Position)))
+        Dim wall = CType(Ta.GetObject(blocks("Wand_1wall"), OpenMode.ForRead), BlockTableRecord).Entities.Single
+        Assert.Equal({"Wand_1 100,80 100,84 99.8,84 99.8,80", "Wand_1 100,80 100,84 99.8,84 99.8,80"},
+                     Import(Model, doc).OfType(Of BlockReference).Where(Function(r) r.Name = "Wand_1wall").Select(Function(r) Show(wall, r.Position)))
         Assert.StartsWith("Raumstempel ", Show(Import(Model, Drawing("Raumstempel"), "C:\Vorlagen\Raumstempel.dwg")(1)))
         Assert.Empty(Import(PlugIn, Drawing()))
     End Sub
