@@ -190,9 +190,7 @@ Public Class AcScriptObjects_ISHIFC2D
                     auto = True
             End Select
             If bl1 <> String.Empty Then
-                If bl1 <> String.Empty Then
-                    CBoxToolsCAD.createLayer(ta, acaddoc.Database, bl1, True)
-                End If
+                CBoxToolsCAD.createLayer(ta, acaddoc.Database, bl1, True)
                 If lyColName <> String.Empty Then
                     CBoxToolsCAD.createLayer(ta, acaddoc.Database, lyColName, True)
                 End If
