@@ -148,7 +148,7 @@ Public Class AcScriptObjects_ISHIFC2D
 
             ' This shift moves plan coordinates by the storey offset. For example, with offsets 10
             ' and 5, the point (1,2) becomes (11,7).
-            Dim dMatrixSMO As Matrix3d = Matrix3d.Displacement(New Vector3d(CDbl(IFCElement.StoreyXOffset), CDbl(IFCElement.StoreyYOffset), 0))
+            Dim dMatrixSMO As Matrix3d = Matrix3d.Displacement(New Vector3d(IFCElement.StoreyXOffset, IFCElement.StoreyYOffset, 0))
 
             Dim acblkTrec = TORTERIOAcTools.getModelSpace(ta, acaddoc.Database, OpenMode.ForWrite)
             ' This sets the shared tolerance of TORTERIOMath to 0.01. It stays at that value for
@@ -206,8 +206,7 @@ Public Class AcScriptObjects_ISHIFC2D
                     Dim k As New TORTERIOPointList
                     If poly.Segments.Count > 0 Then
                         For ip = 0 To poly.SegmentsCount - 1
-                            Dim v As Point2d = New Point2d(poly.Segments(ip).StartPoint.X, poly.Segments(ip).StartPoint.Y)
-                            k.Add(New TORTERIOPoint(v.X, v.Y))
+                            k.Add(New TORTERIOPoint(poly.Segments(ip).StartPoint.X, poly.Segments(ip).StartPoint.Y))
                         Next
                         ' The first point is repeated so the ring is closed before its area is
                         ' taken.
@@ -230,7 +229,7 @@ Public Class AcScriptObjects_ISHIFC2D
                     ' The insertion point is the first vertex of the first polygon, shifted by
                     ' the storey offset, also for a block that exists already. A new block holds
                     ' the outlines relative to it. This needs at least one segment in Polygons(0).
-                    benoid = New Point3d(CDbl(IFCElement.Polygons(0).Segments(0).StartPoint.X + IFCElement.StoreyXOffset), CDbl(IFCElement.Polygons(0).Segments(0).StartPoint.Y + IFCElement.StoreyYOffset), 0)
+                    benoid = New Point3d(IFCElement.Polygons(0).Segments(0).StartPoint.X + IFCElement.StoreyXOffset, IFCElement.Polygons(0).Segments(0).StartPoint.Y + IFCElement.StoreyYOffset, 0)
                     Dim dMatrixPLO As Matrix3d = Matrix3d.Displacement(New Vector3d(benoid.X * -1, benoid.Y * -1, 0))
                     If Not blktb.Has(blk3dRecName) Then
 
@@ -255,8 +254,7 @@ Public Class AcScriptObjects_ISHIFC2D
                     End If
 
                     ' The element block reference goes on a layer named after the IFC type name.
-                    Dim Assmd3dName As String = IFCElement.IFCTypename
-                    Dim Layer3dId As ObjectId = TORTERIOAcTools.createLayer(ta, acaddoc.Database, Assmd3dName, 7, -1, 0, "", True, True, 0)
+                    Dim Layer3dId As ObjectId = TORTERIOAcTools.createLayer(ta, acaddoc.Database, IFCElement.IFCTypename, 7, -1, 0, "", True, True, 0)
                     Dim ins3dBlockId = TORTERIOAcTools.BlockRefInsert(ta, acblkTrec, blk3dRecName, benoid, Layer3dId, New Scale3d(1, 1, 1), 0, True, TORTERIOMessaging.MsgTypes.Undefined)
                     Dim arefPLO3d As BlockReference = CType(ta.GetObject(ins3dBlockId, OpenMode.ForWrite), BlockReference)
 
