@@ -307,7 +307,6 @@ Public Class AcScriptObjects_ISHIFC2D
                             If annPoint IsNot Nothing Then
                                 Dim symbolLayerId As ObjectId = CBoxToolsCAD.createLayer(ta, acaddoc.Database, lyColName, False)
 
-                                'Polygon
                                 Dim symbolBlockId As ObjectId = CBoxToolsCAD.insertBlockRef(lySymbolBlock, acblkTrec, New Point3d(annPoint.x, annPoint.y, 0), 0, New Scale3d(1, 1, 1), symbolLayerId, True, False, acaddoc.Database, ta)
                                 Dim symbolBlockRef As BlockReference = CType(ta.GetObject(symbolBlockId, OpenMode.ForWrite), BlockReference)
                                 ' The symbol block's own attribute values are cleared, so only the
