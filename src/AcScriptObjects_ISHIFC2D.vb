@@ -137,8 +137,8 @@ Public Class AcScriptObjects_ISHIFC2D
         ' Any error is swallowed, so a failing element is skipped silently and the remaining
         ' elements are still drawn. The function returns False in every case.
         Try
-            Dim bl1 As String = ""
-            Dim bl2 As String = ""
+            Dim outlineLayer As String = ""
+            Dim mainLayer As String = ""
             Dim lySymbolBlock As String = ""
             Dim lyColName As String = ""
             Dim attname2Value As String = ""
@@ -165,20 +165,20 @@ Public Class AcScriptObjects_ISHIFC2D
                 Case IFCHelper.ElementType.Door
                     ' The secondary outline layer is the poly layer with "-G--" turned into
                     ' "-X--". For example, "AROTOEFF-G-------0--" becomes "AROTOEFF-X-------0--".
-                    bl1 = pDoorPolyLayer.Replace("-G--", "-X--")
-                    bl2 = pDoorPolyLayer
+                    outlineLayer = pDoorPolyLayer.Replace("-G--", "-X--")
+                    mainLayer = pDoorPolyLayer
                     lySymbolBlock = pDoorBlockName
                     lyColName = pDoorLayerName
                     attname2Value = pDoorVal2Att
                 Case IFCHelper.ElementType.Window
-                    bl1 = pWindowPolyLayer.Replace("-G--", "-X--")
-                    bl2 = pWindowPolyLayer
+                    outlineLayer = pWindowPolyLayer.Replace("-G--", "-X--")
+                    mainLayer = pWindowPolyLayer
                     lySymbolBlock = pWindowBlockName
                     lyColName = pWindowLayerName
                     attname2Value = pWindowVal2Att
                 Case IFCHelper.ElementType.Space
-                    bl1 = pRoomPolyLayer.Replace("-G--", "-X--")
-                    bl2 = pRoomPolyLayer
+                    outlineLayer = pRoomPolyLayer.Replace("-G--", "-X--")
+                    mainLayer = pRoomPolyLayer
                     lySymbolBlock = pRoomBlockName
                     lyColName = pRoomLayerName
                     attname2Value = pRoomVal2Att
@@ -186,16 +186,16 @@ Public Class AcScriptObjects_ISHIFC2D
                     ' Other element types get a layer named after Friendlyname, with commas and
                     ' spaces removed and ":" and "=" replaced by "_". If that name is empty, the
                     ' element is not drawn.
-                    bl1 = IFCElement.Friendlyname.Replace(",", "").Replace(" ", "").Replace(":", "_").Replace("=", "_")
+                    outlineLayer = IFCElement.Friendlyname.Replace(",", "").Replace(" ", "").Replace(":", "_").Replace("=", "_")
                     auto = True
             End Select
-            If bl1 <> String.Empty Then
-                CBoxToolsCAD.createLayer(ta, acaddoc.Database, bl1, True)
+            If outlineLayer <> String.Empty Then
+                CBoxToolsCAD.createLayer(ta, acaddoc.Database, outlineLayer, True)
                 If lyColName <> String.Empty Then
                     CBoxToolsCAD.createLayer(ta, acaddoc.Database, lyColName, True)
                 End If
-                If bl2 <> String.Empty Then
-                    CBoxToolsCAD.createLayer(ta, acaddoc.Database, bl2, True)
+                If mainLayer <> String.Empty Then
+                    CBoxToolsCAD.createLayer(ta, acaddoc.Database, mainLayer, True)
                 End If
 
                 ' This finds the largest ring area among the element's polygons. Polygons without
@@ -244,7 +244,7 @@ Public Class AcScriptObjects_ISHIFC2D
                                 Dim v As Point2d = New Point2d(poly.Segments(ip).StartPoint.X, poly.Segments(ip).StartPoint.Y)
                                 Pline.AddVertexAt(ip, v, poly.Segments(ip).Bulge, 0, 0)
                             Next
-                            Pline.Layer = bl1
+                            Pline.Layer = outlineLayer
                             Pline.Closed = True
                             blktblrec.AppendEntity(Pline)
                             ta.AddNewlyCreatedDBObject(Pline, True)
@@ -284,15 +284,15 @@ Public Class AcScriptObjects_ISHIFC2D
                         pts.Add(New TORTERIOPoint(pts.Item(0).x, pts.Item(0).y))
                         Dim plg As TORTERIOPolygon = New TORTERIOPolygon(pts)
                         ' Only the first polygon whose polyline area reaches the largest ring area
-                        ' goes on the main layer bl2 and carries the symbol block. All other
-                        ' polygons go on bl1. Without a main layer (bl2 empty), every outline goes
-                        ' on bl1.
-                        If Pline.Area >= maxArea AndAlso bl2 <> String.Empty AndAlso Not mainPolyDone Then
-                            Pline.Layer = bl2
+                        ' goes on mainLayer and carries the symbol block. All other polygons go on
+                        ' outlineLayer. Without a main layer (mainLayer empty), every outline goes
+                        ' on outlineLayer.
+                        If Pline.Area >= maxArea AndAlso mainLayer <> String.Empty AndAlso Not mainPolyDone Then
+                            Pline.Layer = mainLayer
                             isMainPoly = True
                             mainPolyDone = True
                         Else
-                            Pline.Layer = bl1
+                            Pline.Layer = outlineLayer
                         End If
                         Pline.Closed = True
                         Pline.TransformBy(dMatrixSMO)
