@@ -139,11 +139,11 @@ Public Class AcScriptObjects_ISHIFC2D
         Try
             Dim outlineLayer As String = ""
             Dim mainLayer As String = ""
-            Dim lySymbolBlock As String = ""
+            Dim symbolBlockName As String = ""
             Dim lyColName As String = ""
             Dim attname2Value As String = ""
 
-            Dim benoid As Point3d
+            Dim insertPoint As Point3d
             Dim auto As Boolean = False
 
             ' This shift moves plan coordinates by the storey offset. For example, with offsets 10
@@ -167,19 +167,19 @@ Public Class AcScriptObjects_ISHIFC2D
                     ' "-X--". For example, "AROTOEFF-G-------0--" becomes "AROTOEFF-X-------0--".
                     outlineLayer = pDoorPolyLayer.Replace("-G--", "-X--")
                     mainLayer = pDoorPolyLayer
-                    lySymbolBlock = pDoorBlockName
+                    symbolBlockName = pDoorBlockName
                     lyColName = pDoorLayerName
                     attname2Value = pDoorVal2Att
                 Case IFCHelper.ElementType.Window
                     outlineLayer = pWindowPolyLayer.Replace("-G--", "-X--")
                     mainLayer = pWindowPolyLayer
-                    lySymbolBlock = pWindowBlockName
+                    symbolBlockName = pWindowBlockName
                     lyColName = pWindowLayerName
                     attname2Value = pWindowVal2Att
                 Case IFCHelper.ElementType.Space
                     outlineLayer = pRoomPolyLayer.Replace("-G--", "-X--")
                     mainLayer = pRoomPolyLayer
-                    lySymbolBlock = pRoomBlockName
+                    symbolBlockName = pRoomBlockName
                     lyColName = pRoomLayerName
                     attname2Value = pRoomVal2Att
                 Case Else
@@ -211,10 +211,10 @@ Public Class AcScriptObjects_ISHIFC2D
                         ' The first point is repeated so the ring is closed before its area is
                         ' taken.
                         k.Add(New TORTERIOPoint(k.Item(0).x, k.Item(0).y))
-                        Dim opeg As TORTERIOPolygon = New TORTERIOPolygon(k)
-                        If opeg.area > maxArea Then
-                            maxArea = opeg.area
-                            biggestPolygon = opeg
+                        Dim ring As TORTERIOPolygon = New TORTERIOPolygon(k)
+                        If ring.area > maxArea Then
+                            maxArea = ring.area
+                            biggestPolygon = ring
                         End If
                     End If
                 Next
@@ -229,8 +229,8 @@ Public Class AcScriptObjects_ISHIFC2D
                     ' The insertion point is the first vertex of the first polygon, shifted by
                     ' the storey offset, also for a block that exists already. A new block holds
                     ' the outlines relative to it. This needs at least one segment in Polygons(0).
-                    benoid = New Point3d(IFCElement.Polygons(0).Segments(0).StartPoint.X + IFCElement.StoreyXOffset, IFCElement.Polygons(0).Segments(0).StartPoint.Y + IFCElement.StoreyYOffset, 0)
-                    Dim dMatrixPLO As Matrix3d = Matrix3d.Displacement(New Vector3d(benoid.X * -1, benoid.Y * -1, 0))
+                    insertPoint = New Point3d(IFCElement.Polygons(0).Segments(0).StartPoint.X + IFCElement.StoreyXOffset, IFCElement.Polygons(0).Segments(0).StartPoint.Y + IFCElement.StoreyYOffset, 0)
+                    Dim dMatrixPLO As Matrix3d = Matrix3d.Displacement(New Vector3d(insertPoint.X * -1, insertPoint.Y * -1, 0))
                     If Not blktb.Has(blk3dRecName) Then
 
                         Dim blktblrec As BlockTableRecord = New BlockTableRecord()
@@ -255,7 +255,7 @@ Public Class AcScriptObjects_ISHIFC2D
 
                     ' The element block reference goes on a layer named after the IFC type name.
                     Dim Layer3dId As ObjectId = TORTERIOAcTools.createLayer(ta, acaddoc.Database, IFCElement.IFCTypename, 7, -1, 0, "", True, True, 0)
-                    Dim ins3dBlockId = TORTERIOAcTools.BlockRefInsert(ta, acblkTrec, blk3dRecName, benoid, Layer3dId, New Scale3d(1, 1, 1), 0, True, TORTERIOMessaging.MsgTypes.Undefined)
+                    Dim ins3dBlockId = TORTERIOAcTools.BlockRefInsert(ta, acblkTrec, blk3dRecName, insertPoint, Layer3dId, New Scale3d(1, 1, 1), 0, True, TORTERIOMessaging.MsgTypes.Undefined)
                     Dim arefPLO3d As BlockReference = CType(ta.GetObject(ins3dBlockId, OpenMode.ForWrite), BlockReference)
 
                     For Each prop In IFCElement.Properties
@@ -299,7 +299,7 @@ Public Class AcScriptObjects_ISHIFC2D
                         acblkTrec.AppendEntity(Pline)
                         ta.AddNewlyCreatedDBObject(Pline, True)
 
-                        If isMainPoly AndAlso lySymbolBlock <> String.Empty Then
+                        If isMainPoly AndAlso symbolBlockName <> String.Empty Then
                             ' The annotation point comes from the unshifted ring. The symbol
                             ' reference is therefore moved by the storey offset afterwards, like
                             ' its outline.
@@ -307,7 +307,7 @@ Public Class AcScriptObjects_ISHIFC2D
                             If annPoint IsNot Nothing Then
                                 Dim symbolLayerId As ObjectId = CBoxToolsCAD.createLayer(ta, acaddoc.Database, lyColName, False)
 
-                                Dim symbolBlockId As ObjectId = CBoxToolsCAD.insertBlockRef(lySymbolBlock, acblkTrec, New Point3d(annPoint.x, annPoint.y, 0), 0, New Scale3d(1, 1, 1), symbolLayerId, True, False, acaddoc.Database, ta)
+                                Dim symbolBlockId As ObjectId = CBoxToolsCAD.insertBlockRef(symbolBlockName, acblkTrec, New Point3d(annPoint.x, annPoint.y, 0), 0, New Scale3d(1, 1, 1), symbolLayerId, True, False, acaddoc.Database, ta)
                                 Dim symbolBlockRef As BlockReference = CType(ta.GetObject(symbolBlockId, OpenMode.ForWrite), BlockReference)
                                 ' The symbol block's own attribute values are cleared, so only the
                                 ' attributes appended below carry IFC property values.
